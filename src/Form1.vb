@@ -1190,7 +1190,7 @@ Label_Err:
 
             ' The exit code of BurnHelper.exe is not read. Success means g_bBurnSuccess is still
             ' True, i.e. no WM_USER+2 arrived before it exited.
-            g_BurnProcess.StartInfo.Arguments = g_DVDMap(g_CurrentDVDWriterIndex).ToString + " " + g_strISOPath + " " + g_strWndClassName
+            g_BurnProcess.StartInfo.Arguments = g_DVDMap(g_CurrentDVDWriterIndex).ToString + " " + Chr(34) + g_strISOPath + Chr(34) + " " + g_strWndClassName
 
             Try
                 ' While this is set, MediaDetectingProc does not probe the drive.
