@@ -11,6 +11,8 @@ if [ -z "$TELLARO_DEVICES" ]; then
     rm -rf sample/registry
     stubs/sample-devices.sh "$TELLARO_DEVICES" "$prog"
 fi
-export MONO_IOMAP=all
+# The program clears an earlier run's leftovers from the Documents folder, which on Windows is the
+# working root when that is on C:. Here it works in /Briveria/RecoveryDVD, made its Documents folder.
+export MONO_IOMAP=all HOME=/Briveria/RecoveryDVD
 cd "$prog"
 if [ -n "$DISPLAY" ]; then exec mono TellaRo.exe; else exec xvfb-run -a mono TellaRo.exe; fi
