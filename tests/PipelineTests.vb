@@ -1,13 +1,8 @@
 Public Class PipelineTests
-    Implements IDisposable
+    Inherits Harness
 
     Private Const Made As String = "The recovery discs were made and verified."
-    Private ReadOnly App As New Harness()
-    Private ReadOnly Disc As String = Path.Combine(Harness.Devices, "drives", "E", "disc")
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        App.Dispose()
-    End Sub
+    Private ReadOnly Disc As String = Path.Combine(Devices, "drives", "E", "disc")
 
     ''' <summary>Extracts a file from the ISO written onto a disc.</summary>
     Private Shared Function IsoFile(ByVal iso As String, ByVal name As String) As Byte()
@@ -25,46 +20,46 @@ Public Class PipelineTests
     <InlineData(False, "MS IMAPI2")>
     <InlineData(True, "Power2Go")>
     Public Sub StartBurnsAndVerifiesTheDiscOnTheChosenWriter(ByVal power2Go As Boolean, ByVal engine As String)
-        If power2Go Then File.WriteAllText(Path.Combine(Harness.Devices, "Power2Go"), "")
-        Dim chosen As String = Path.Combine(Harness.Devices, "drives", "F")
+        If power2Go Then File.WriteAllText(Path.Combine(Devices, "Power2Go"), "")
+        Dim chosen As String = Path.Combine(Devices, "drives", "F")
         Directory.CreateDirectory(chosen)
         File.WriteAllText(Path.Combine(chosen, "disc"), "")
-        App.Open()
-        App.Form.Invoke(New MethodInvoker(Sub() CType(App.Control("ComboBox1"), ComboBox).SelectedIndex = 1))
-        App.ClickStart()
-        Assert.Equal(Made, Harness.Answer())
-        App.WaitForEnd()
+        Open()
+        Form.Invoke(New MethodInvoker(Sub() CType(Control("ComboBox1"), ComboBox).SelectedIndex = 1))
+        ClickStart()
+        Assert.Equal(Made, Answer())
+        WaitForEnd()
         Dim burned As String = Path.Combine(chosen, "out", "1")
-        Assert.Equal(File.ReadAllBytes(Path.Combine(Harness.Devices, "disk0.img")), IsoFile(burned, "/BriveriaRdvd.img"))
+        Assert.Equal(File.ReadAllBytes(Path.Combine(Devices, "disk0.img")), IsoFile(burned, "/BriveriaRdvd.img"))
         Assert.Equal(engine, Text.Encoding.ASCII.GetString(IsoFile(burned, "/BurnEngine.txt")))
         Assert.Equal(0, New FileInfo(Disc).Length)
-        Assert.False(File.Exists(Path.Combine(Harness.Devices, "startup", "AIRecoveryRemind")))
-        Assert.False(Directory.Exists(Harness.SharedField("g_strMountHiddenPath_tmp")))
+        Assert.False(File.Exists(Path.Combine(Devices, "startup", "AIRecoveryRemind")))
+        Assert.False(Directory.Exists(SharedField("g_strMountHiddenPath_tmp")))
     End Sub
 
     <Theory>
     <InlineData("disk0.part0/briveria.wim", "No recovery partition was found.")>
     <InlineData("dmi", "The computer model could not be read.")>
     Public Sub StartStopsWithTheMessageOfWhatIsMissing(ByVal missing As String, ByVal message As String)
-        Dim gone As String = Path.Combine(Harness.Devices, missing)
+        Dim gone As String = Path.Combine(Devices, missing)
         If Directory.Exists(gone) Then Directory.Delete(gone, True) Else File.Delete(gone)
-        App.Open()
-        App.ClickStart()
-        Assert.Equal(message, Harness.Answer().TrimEnd())
+        Open()
+        ClickStart()
+        Assert.Equal(message, Answer().TrimEnd())
     End Sub
 
     <Fact>
     Public Sub WaitsForABlankDiscAndEjectsAWrittenOne()
         File.Delete(Disc)
-        App.Open()
-        App.ClickStart()
-        Harness.WaitFor(Function() App.Control("Label8").Text = "Insert blank DVD 1.")
+        Open()
+        ClickStart()
+        WaitFor(Function() Control("Label8").Text = "Insert blank DVD 1.")
         File.WriteAllText(Disc, "old data")
-        Harness.WaitFor(Function() App.Control("Label8").Text = "This disc is not blank. Insert a blank DVD.")
-        Harness.WaitFor(Function() Not File.Exists(Disc))
-        Assert.Equal("old data", File.ReadAllText(Path.Combine(Harness.Devices, "drives", "E", "out", "1")))
+        WaitFor(Function() Control("Label8").Text = "This disc is not blank. Insert a blank DVD.")
+        WaitFor(Function() Not File.Exists(Disc))
+        Assert.Equal("old data", File.ReadAllText(Path.Combine(Devices, "drives", "E", "out", "1")))
         File.WriteAllText(Disc, "")
-        Assert.Equal(Made, Harness.Answer())
-        Assert.True(File.Exists(Path.Combine(Harness.Devices, "drives", "E", "out", "2")))
+        Assert.Equal(Made, Answer())
+        Assert.True(File.Exists(Path.Combine(Devices, "drives", "E", "out", "2")))
     End Sub
 End Class
