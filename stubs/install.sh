@@ -16,8 +16,6 @@ for f in rcdio.sys rcdio64.sys WinpeRestore.exe abrtcomp.dll abrthpttn.dll abrti
     [ -e "$f" ] || : > "$f"
 done
 config=$dir/TellaRo.exe.config
-[ -e "$config" ] || echo '<configuration>
-</configuration>' > "$config"
 sed -i '/<dllmap /d; s#</configuration>#  <dllmap dll="kernel32.dll" target="'"$dir"'/kernel32.dll" />\
   <dllmap dll="Kernel32.dll" target="'"$dir"'/kernel32.dll" />\
   <dllmap dll="user32.dll" target="'"$dir"'/user32.dll" />\
