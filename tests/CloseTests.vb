@@ -26,7 +26,7 @@ Public Class CloseTests
     Private Sub Send(ByVal msg As Integer, ByVal lParam As Integer)
         Dim m As Message = Message.Create(Form.Handle, msg, IntPtr.Zero, New IntPtr(lParam))
         Dim wndProc As MethodInfo = GetType(Form1).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance)
-        Form.Invoke(New MethodInvoker(Sub() wndProc.Invoke(Form, New Object() {m})))
+        OnUi(Form, Sub() wndProc.Invoke(Form, New Object() {m}))
     End Sub
 
     Private Shared Sub SetShared(ByVal name As String, ByVal value As Object)

@@ -42,6 +42,7 @@ Public Class Harness
                                   Application.Run(Form)
                               End Sub)
         UiThread.SetApartmentState(ApartmentState.STA)
+        UiThread.IsBackground = True
         UiThread.Start()
         WaitFor(Function() Form IsNot Nothing AndAlso Form.IsHandleCreated)
     End Sub
@@ -52,7 +53,12 @@ Public Class Harness
 
     Public Sub ClickStart()
         WaitFor(Function() Form.Visible)
-        Form.Invoke(New MethodInvoker(Sub() CType(Control("Button1"), Button).PerformClick()))
+        OnUi(Form, Sub() CType(Control("Button1"), Button).PerformClick())
+    End Sub
+
+    ''' <summary>Runs the action on the thread of the target's window, waiting at most the timeout.</summary>
+    Public Shared Sub OnUi(ByVal target As Control, ByVal action As MethodInvoker)
+        Assert.True(target.BeginInvoke(action).AsyncWaitHandle.WaitOne(Timeout), "timed out")
     End Sub
 
     Public Sub Close()
@@ -75,7 +81,7 @@ Public Class Harness
                     Return box IsNot Nothing
                 End Function)
         Dim text As String = box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)
-        box.Invoke(New MethodInvoker(Sub() box.DialogResult = result))
+        OnUi(box, Sub() box.DialogResult = result)
         WaitFor(Function() Not box.Visible)
         Return text
     End Function
@@ -85,7 +91,12 @@ Public Class Harness
     End Sub
 
     Private Shared Function OpenBoxes() As Form()
-        Return Application.OpenForms.Cast(Of Form).ToArray().Where(Function(f) f.GetType().Name = "MessageBoxForm" AndAlso f.Visible).ToArray()
+        ' The program's threads open and close forms meanwhile; a changed list is read again.
+        Try
+            Return Application.OpenForms.Cast(Of Form).ToArray().Where(Function(f) f.GetType().Name = "MessageBoxForm" AndAlso f.Visible).ToArray()
+        Catch ex As InvalidOperationException
+            Return New Form() {}
+        End Try
     End Function
 
     ''' <summary>Closes the window, answering OK to whatever it still asks.</summary>

@@ -25,7 +25,7 @@ Public Class PipelineTests
         Directory.CreateDirectory(chosen)
         File.WriteAllText(Path.Combine(chosen, "disc"), "")
         Open()
-        Form.Invoke(New MethodInvoker(Sub() CType(Control("ComboBox1"), ComboBox).SelectedIndex = 1))
+        OnUi(Form, Sub() CType(Control("ComboBox1"), ComboBox).SelectedIndex = 1)
         ClickStart()
         Assert.Equal(Made, Answer())
         WaitForEnd()
