@@ -659,8 +659,8 @@ Label_Err:
         Try
             Dim bRc = CModuleName.GetModelNameW(szModel, 100, szBoard, 100)
             If bRc Then
-                strModel = New String(szModel)
-                strBoard = New String(szBoard)
+                strModel = New String(szModel).Split(Chr(0))(0)
+                strBoard = New String(szBoard).Split(Chr(0))(0)
                 If strModel.Length <> 0 Then
                     strNBModuleName = strModel
                 ElseIf strBoard.Length = 0 Then
@@ -877,7 +877,7 @@ Label_Err:
                         I = I + 1
                     End If
                 Else
-                    If My.Computer.FileSystem.FileExists(g_strMountHiddenPath_tmp + "\BriveriaRdvd.00" + I.ToString) = False Then
+                    If My.Computer.FileSystem.FileExists(g_strMountHiddenPath_tmp + "\BriveriaRdvd." + Format(I, "000")) = False Then
                         Exit While
                     Else
                         I = I + 1
@@ -917,8 +917,8 @@ Label_Err:
                 g_strISOPath = g_strMountHiddenPath_tmp + "\CD" + g_iISOIndex.ToString + ".iso"
                 g_strISORootPath = g_strMountHiddenPath_tmp + "\CD" + g_iISOIndex.ToString
                 ' Disc 1 holds the boot files and BriveriaRdvd.img. Disc n (n >= 2) gets piece
-                ' .00(n-1) plus a copy of BurnEngine.txt. For example, .img with two pieces gives
-                ' CD1.iso to CD3.iso.
+                ' n-1 (.001, .002, ...) plus a copy of BurnEngine.txt. For example, .img with two
+                ' pieces gives CD1.iso to CD3.iso.
                 If g_iISOIndex = 1 Then
                     Dim filePath As String = g_strMountHiddenPath_tmp + "\BriveriaRdvd.img"
                     Dim destPath As String = g_strISORootPath + "\BriveriaRdvd.img"
@@ -927,8 +927,8 @@ Label_Err:
                         My.Computer.FileSystem.MoveFile(filePath, destPath)
                     End If
                 Else
-                    Dim filePath As String = g_strMountHiddenPath_tmp + "\BriveriaRdvd.00" + (g_iISOIndex - 1).ToString
-                    Dim destPath As String = g_strISORootPath + "\BriveriaRdvd.00" + (g_iISOIndex - 1).ToString
+                    Dim filePath As String = g_strMountHiddenPath_tmp + "\BriveriaRdvd." + Format(g_iISOIndex - 1, "000")
+                    Dim destPath As String = g_strISORootPath + "\BriveriaRdvd." + Format(g_iISOIndex - 1, "000")
                     Dim filePath1 As String = g_strMountHiddenPath_tmp + "\CD1\BurnEngine.txt"
                     Dim destPath1 As String = g_strISORootPath + "\BurnEngine.txt"
                     If IO.File.Exists(filePath) Then

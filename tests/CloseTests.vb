@@ -29,10 +29,6 @@ Public Class CloseTests
         OnUi(Form, Sub() wndProc.Invoke(Form, New Object() {m}))
     End Sub
 
-    Private Shared Sub SetShared(ByVal name As String, ByVal value As Object)
-        GetType(Form1).GetField(name, BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, value)
-    End Sub
-
     <Theory>
     <InlineData(1, 1, 60, "Burning disc 1  61%", 90)>
     <InlineData(3, 2, 50, "Burning disc 2  51%", 85)>

@@ -33,6 +33,10 @@ Public Class Harness
         Return GetType(Form1).GetField(name, BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
     End Function
 
+    Public Shared Sub SetShared(ByVal name As String, ByVal value As Object)
+        GetType(Form1).GetField(name, BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, value)
+    End Sub
+
     Public Sub Open()
         ' Mono reports the pointer entering a window as message &H401, the burner's progress
         ' message: the pointer is kept off the window.

@@ -6,7 +6,11 @@ Public Class PipelineTests
 
     ''' <summary>Extracts a file from the ISO written onto a disc.</summary>
     Private Shared Function IsoFile(ByVal iso As String, ByVal name As String) As Byte()
-        Dim info As New ProcessStartInfo("isoinfo", "-R -i " + iso + " -x " + name)
+        Return Output("isoinfo", "-R -i " + iso + " -x " + name)
+    End Function
+
+    Private Shared Function Output(ByVal command As String, ByVal arguments As String) As Byte()
+        Dim info As New ProcessStartInfo(command, arguments)
         info.UseShellExecute = False
         info.RedirectStandardOutput = True
         Using isoinfo As Process = Process.Start(info), bytes As New MemoryStream()
@@ -17,9 +21,10 @@ Public Class PipelineTests
     End Function
 
     <Theory>
-    <InlineData(False, "MS IMAPI2")>
-    <InlineData(True, "Power2Go")>
-    Public Sub StartBurnsAndVerifiesTheDiscOnTheChosenWriter(ByVal power2Go As Boolean, ByVal engine As String)
+    <InlineData(False, "MS IMAPI2", "Sample Notebook", "Sample Notebook")>
+    <InlineData(True, "Power2Go", "", "Sample Board")>
+    Public Sub StartBurnsAndVerifiesTheDiscOnTheChosenWriter(ByVal power2Go As Boolean, ByVal engine As String, ByVal model As String, ByVal moduleName As String)
+        File.WriteAllText(Path.Combine(Devices, "dmi", "product_name"), model)
         If power2Go Then File.WriteAllText(Path.Combine(Devices, "Power2Go"), "")
         Dim chosen As String = Path.Combine(Devices, "drives", "F")
         Directory.CreateDirectory(chosen)
@@ -32,6 +37,9 @@ Public Class PipelineTests
         Dim burned As String = Path.Combine(chosen, "out", "1")
         Assert.Equal(File.ReadAllBytes(Path.Combine(Devices, "disk0.img")), IsoFile(burned, "/BriveriaRdvd.img"))
         Assert.Equal(engine, Text.Encoding.ASCII.GetString(IsoFile(burned, "/BurnEngine.txt")))
+        Dim bootImage As String = Path.Combine(Devices, "boot.wim")
+        File.WriteAllBytes(bootImage, IsoFile(burned, "/sources/boot.wim"))
+        Assert.Equal(moduleName, Text.Encoding.ASCII.GetString(Output("wimlib-imagex", "extract " + bootImage + " 1 /ghost/RDVD_NBModuleName.txt --to-stdout")))
         Assert.Equal(0, New FileInfo(Disc).Length)
         Assert.False(File.Exists(Path.Combine(Devices, "startup", "AIRecoveryRemind")))
         Assert.False(Directory.Exists(SharedField("g_strMountHiddenPath_tmp")))
@@ -46,6 +54,22 @@ Public Class PipelineTests
         Open()
         ClickStart()
         Assert.Equal(message, Answer().TrimEnd())
+    End Sub
+
+    <Fact>
+    Public Sub BuildsADiscForEachPieceOfABackupOfTenPiecesOrMore()
+        ' Pieces of 1 MiB: BriveriaRdvd.img, then .001 to .010 with the disk's last byte.
+        Using disk As FileStream = File.OpenWrite(Path.Combine(Devices, "disk0.img"))
+            disk.SetLength(10 * 1048576 + 1)
+        End Using
+        SetShared("g_iSplitImageSize", 1)
+        File.Delete(Disc)
+        Open()
+        ClickStart()
+        ' The bar reaches 70 once the disc images are built.
+        WaitFor(Function() CType(Control("ProgressBar1"), ProgressBar).Value >= 70)
+        Dim lastDisc As String = SharedField("g_strMountHiddenPath_tmp").Replace("\", "/") + "/CD11.iso"
+        Assert.Single(IsoFile(lastDisc, "/BriveriaRdvd.010"))
     End Sub
 
     <Fact>
