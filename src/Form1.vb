@@ -406,6 +406,7 @@ Public Class Form1
                 End If
             End If
         Catch ex As Exception
+            strErrText = ex.Message
             bRet = False
         End Try
 Label_Err:
@@ -413,6 +414,7 @@ Label_Err:
             ' Clearing g_ElapsedTimer also tells FormClosing that no run is in progress.
             g_ElapsedTimer.Dispose()
             g_ElapsedTimer = Nothing
+            g_PowerTimer.Dispose()
         Catch ex As Exception
         End Try
         If g_bExitThreadFlag = True Then
