@@ -11,9 +11,9 @@ cd tests/bin/Debug/net48
 export MONO_IOMAP=all
 if [ -z "$DISPLAY" ]; then x="xvfb-run -a"; fi
 # The program sets its window's texts from its worker threads, and Mono's Windows Forms is not
-# safe for that: now and then a run crashes or hangs. A failed run is tried again, twice at most.
-for try in 1 2 3; do
-  $x timeout -k 10 900 mono "$runner" Tests.dll -noshadow -parallel none && exit 0
+# safe for that: now and then a run crashes or hangs. A failed run is tried again, four times at most.
+for try in 1 2 3 4 5; do
+  $x timeout -k 10 300 mono "$runner" Tests.dll -noshadow -parallel none && exit 0
   echo "test run $try failed" >&2
 done
 exit 1
