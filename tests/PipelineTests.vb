@@ -9,13 +9,14 @@ Public Class PipelineTests
         Return Output("isoinfo", "-R -i " + iso + " -x " + name)
     End Function
 
+    ''' <summary>Runs the command and returns what it writes to its standard output.</summary>
     Private Shared Function Output(ByVal command As String, ByVal arguments As String) As Byte()
         Dim info As New ProcessStartInfo(command, arguments)
         info.UseShellExecute = False
         info.RedirectStandardOutput = True
-        Using isoinfo As Process = Process.Start(info), bytes As New MemoryStream()
-            isoinfo.StandardOutput.BaseStream.CopyTo(bytes)
-            isoinfo.WaitForExit()
+        Using started As Process = Process.Start(info), bytes As New MemoryStream()
+            started.StandardOutput.BaseStream.CopyTo(bytes)
+            started.WaitForExit()
             Return bytes.ToArray()
         End Using
     End Function
