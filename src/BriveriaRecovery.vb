@@ -58,5 +58,5 @@ Public Class CPowerBurner
 End Class
 
 Public Class CModuleName
-    Public Declare Unicode Function GetModelNameW Lib "rcdio.dll" (ByVal strName1 As Char(), ByVal Name1Len As Integer, ByVal strName2 As Char(), ByVal Name2Len As Integer) As Boolean
+    Public Declare Unicode Function GetModelNameW Lib "rcdio.dll" (ByVal szModel As Char(), ByVal modelLen As Integer, ByVal szBoard As Char(), ByVal boardLen As Integer) As Boolean
 End Class

@@ -68,7 +68,7 @@ Public Class Form1
     Private Shared WithEvents g_BurnProcess As System.Diagnostics.Process = Nothing
     Private Shared g_CheckTimer As Threading.Timer = Nothing
     Private Shared g_pCheckPercent As IntPtr
-    Private Shared g_DriverLetter As String
+    Private Shared g_DriveLetter As String
     Private Shared g_fPowerInstall As Boolean = False
     Private Shared g_PowerTimer As Threading.Timer = Nothing
     Private Shared ES_SYSTEM_REQUIRED As UInt32 = 1
@@ -120,9 +120,9 @@ Public Class Form1
             Button1.Enabled = True
         End If
 
-        Dim iPercent As Integer = 0
+        Dim iDiscCount As Integer = 0
         Dim dwDiskCount As Integer = 0
-        Dim dwTotalSectorCount As Integer = 0
+        Dim dwDiskSizeMB As Integer = 0
         Try
             dwDiskCount = RDvdImage.GetDiskCount()
             Dim i As Integer
@@ -130,25 +130,25 @@ Public Class Form1
                 ' The Double quotient is rounded into an Integer, so a disk reporting less than
                 ' 1024 counts as empty. The first disk with a nonzero result becomes the backup
                 ' disk.
-                dwTotalSectorCount = RDvdImage.GetTotalSectors(i) / 2048
-                If dwTotalSectorCount <> 0 Then
+                dwDiskSizeMB = RDvdImage.GetTotalSectors(i) / 2048
+                If dwDiskSizeMB <> 0 Then
                     g_iBackupDiskIndex = i
                     Exit For
                 End If
             Next i
-            If dwTotalSectorCount > 0 Then
+            If dwDiskSizeMB > 0 Then
                 ' This is a ceiling of the scaled size over the split size, clamped to 1..9, and
                 ' it selects the ID_Burn_Text0_n message. Example: 10000 * 0.85 = 8500, (8500 - 1)
                 ' \ 3700 = 2, plus 1 gives 3.
-                iPercent = (dwTotalSectorCount * g_CompressRate - 1) \ g_iSplitImageSize + 1
-                If iPercent > 9 Then
-                    iPercent = 9
-                ElseIf iPercent <= 0 Then
-                    iPercent = 1
+                iDiscCount = (dwDiskSizeMB * g_CompressRate - 1) \ g_iSplitImageSize + 1
+                If iDiscCount > 9 Then
+                    iDiscCount = 9
+                ElseIf iDiscCount <= 0 Then
+                    iDiscCount = 1
                 End If
             End If
         Catch ex As Exception
-            iPercent = 1
+            iDiscCount = 1
         End Try
         g_strRootPath = Environment.GetFolderPath(Environment.SpecialFolder.Personal)
         ' These first paths, under Documents, only let restore_recovery clear leftovers of an
@@ -157,7 +157,7 @@ Public Class Form1
         g_strMountHiddenPath_tmp = g_strRootPath + "\recovery_tmp"
         restore_recovery()
 
-        If dwTotalSectorCount > 0 Then
+        If dwDiskSizeMB > 0 Then
             g_strRootPath = ""
             Dim drives As DriveInfo() = DriveInfo.GetDrives()
             Dim rdi As DriveInfo
@@ -195,12 +195,12 @@ Public Class Form1
         g_strBootImage = g_strMountHiddenPath_tmp + "\sources\boot.wim"
         g_strBootCDLoader = g_strMountHiddenPath_tmp + "\CD1\boot\etfsboot.com"
         'create tmp folder 
-        Dim tmpFolderrDir As New DirectoryInfo(g_strMountHiddenPath_tmp)
+        Dim tmpFolderDir As New DirectoryInfo(g_strMountHiddenPath_tmp)
         ' The tmp folder must exist before BurnEngine.txt is written below. If it cannot be
         ' created, the process ends.
         Try
-            If Not Directory.Exists(tmpFolderrDir.FullName) Then
-                Directory.CreateDirectory(tmpFolderrDir.FullName)
+            If Not Directory.Exists(tmpFolderDir.FullName) Then
+                Directory.CreateDirectory(tmpFolderDir.FullName)
             End If
         Catch ex As Exception
             End
@@ -227,11 +227,11 @@ Public Class Form1
         ' BurnEngine.txt reaches CD1 through MoveAll, and CREATEISO copies it from there into
         ' every later disc folder.
         System.IO.File.WriteAllText(strFilePath, strBurnEngine)
-        Dim strMsgBoxText As String = "ID_Burn_Text0_" + iPercent.ToString
+        Dim strMsgText As String = "ID_Burn_Text0_" + iDiscCount.ToString
         
         Button1.Text = CLanguage.GetString("ID_Burn_Btn")
         Label7.Text = "00:00:00"
-        Label1.Text = CLanguage.GetString(strMsgBoxText)
+        Label1.Text = CLanguage.GetString(strMsgText)
         Label2.Text = CLanguage.GetString("ID_Burn_Text2")
         Label3.Text = CLanguage.GetString("ID_Burn_Text3")
         Label4.Text = CLanguage.GetString("ID_Burn_Text5")
@@ -758,9 +758,9 @@ Label_Err:
     ''' True mounts image 1 of boot.wim read/write at &lt;root&gt;\boot. False unmounts it with
     ''' /commit and removes the folder. Shell waits for imagex to exit.
     ''' </summary>
-    Private Function mount_boot(ByVal flag As Boolean)
+    Private Function mount_boot(ByVal bMount As Boolean)
         Dim i As Integer
-        If flag = True Then
+        If bMount = True Then
             If Not System.IO.Directory.Exists(g_strRootPath + "\boot") Then
                 System.IO.Directory.CreateDirectory(g_strRootPath + "\boot")
             End If
@@ -931,14 +931,14 @@ Label_Err:
                 Else
                     Dim filePath As String = g_strMountHiddenPath_tmp + "\BriveriaRdvd." + Format(g_iISOIndex - 1, "000")
                     Dim destPath As String = g_strISORootPath + "\BriveriaRdvd." + Format(g_iISOIndex - 1, "000")
-                    Dim filePath1 As String = g_strMountHiddenPath_tmp + "\CD1\BurnEngine.txt"
-                    Dim destPath1 As String = g_strISORootPath + "\BurnEngine.txt"
+                    Dim engineFilePath As String = g_strMountHiddenPath_tmp + "\CD1\BurnEngine.txt"
+                    Dim engineDestPath As String = g_strISORootPath + "\BurnEngine.txt"
                     If IO.File.Exists(filePath) Then
                         If Not System.IO.Directory.Exists(g_strISORootPath) Then
                             My.Computer.FileSystem.CreateDirectory(g_strISORootPath)
                         End If
                         My.Computer.FileSystem.MoveFile(filePath, destPath)
-                        My.Computer.FileSystem.CopyFile(filePath1, destPath1)
+                        My.Computer.FileSystem.CopyFile(engineFilePath, engineDestPath)
                     Else
                         ' Running out of pieces ends the loop with bRet still True.
                         Exit Do
@@ -994,10 +994,10 @@ Label_Err:
 
     Private Function Oscd()
         g_OSCDProcess = New System.Diagnostics.Process
-        Dim strReg As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\BRIVERIA\AI Recovery", "InstallDir", Nothing)
+        Dim strInstallDir As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\BRIVERIA\AI Recovery", "InstallDir", Nothing)
         Dim strOSCDExe As String = "oscdimg.exe"
         ' InstallDir is joined without a separator, so it must end with a backslash.
-        g_OSCDProcess.StartInfo.FileName = strReg + strOSCDExe
+        g_OSCDProcess.StartInfo.FileName = strInstallDir + strOSCDExe
         g_OSCDProcess.StartInfo.UseShellExecute = False
         g_OSCDProcess.StartInfo.CreateNoWindow = True
         g_OSCDProcess.EnableRaisingEvents = True
@@ -1053,7 +1053,7 @@ Label_Err:
                     GoTo Label_Err
                 End If
                 Dim strDrvLetter As String = g_BurnHelp.GetDrvLetter(g_DVDMap(g_CurrentDVDWriterIndex))
-                g_DriverLetter = strDrvLetter.TrimEnd(":")
+                g_DriveLetter = strDrvLetter.TrimEnd(":")
                 g_strISOPath = g_strMountHiddenPath_tmp + "\CD" + g_iISOIndex.ToString + ".iso"
                 If Not My.Computer.FileSystem.FileExists(g_strISOPath) Then
                     MessageBox.Show(g_WindowHandle, CLanguage.GetString("ID_Burn_ProMsg9"), "AI RECOVERY")
@@ -1069,7 +1069,7 @@ Label_Err:
                     Try
                         ' The tray is opened after every attempt, so the disc is ejected before
                         ' the next prompt.
-                        RDvdImage.OpenTrayFromLockState(g_DriverLetter)
+                        RDvdImage.OpenTrayFromLockState(g_DriveLetter)
                     Catch ex As Exception
                     End Try
                     If bRc Then
@@ -1109,7 +1109,7 @@ Label_End:
                 WriteMsg(CLanguage.GetString(strMsgText) + ".")
                 Me.Update()
                 Try
-                    RDvdImage.OpenTrayFromLockState(g_DriverLetter)
+                    RDvdImage.OpenTrayFromLockState(g_DriveLetter)
                     While True
                         If g_bExitThreadFlag = True Then
                             GoTo Label_Err
@@ -1152,7 +1152,7 @@ Label_Err:
                     WriteMsg(CLanguage.GetString("ID_Burn_ProMsg12"))
                     Me.Update()
                     Try
-                        RDvdImage.OpenTrayFromLockState(g_DriverLetter)
+                        RDvdImage.OpenTrayFromLockState(g_DriveLetter)
                     Catch ex As Exception
                     End Try
 
@@ -1168,7 +1168,7 @@ Label_Err:
         End If
         ' The tray stays locked during the burn. BURNISO opens it again with
         ' OpenTrayFromLockState.
-        RDvdImage.LockUnlockTray(g_DriverLetter, True)
+        RDvdImage.LockUnlockTray(g_DriveLetter, True)
         ' Both flags are reset for each disc. BURNISO and StartThreadProc read them to choose the
         ' error message.
         g_bCheckSuccess = True
