@@ -14,7 +14,7 @@ Public Class Form1
     End Structure
     Declare Ansi Function DisableLogonStartup Lib "C:\windows\system32\LogonStart.dll" (ByVal wstrProjectName As String) As Integer
     Declare Ansi Function IsLogonStartupEnabled Lib "C:\windows\system32\LogonStart.dll" (ByVal wstrProjectName As String) As Boolean
-    Declare Ansi Function GetUserDefaultUILanguage Lib "kernel32.dll" Alias "GetUserDefaultUILanguage" () As UShort
+    Declare Ansi Function GetUserDefaultUILanguage Lib "kernel32.dll" () As UShort
     Declare Ansi Function SetThreadExecutionState Lib "Kernel32.dll" (ByVal esFlag As UInteger) As UInteger
     Private Shared g_strRootPath As String = ""
     Private Shared g_strProgramPath As String = My.Application.Info.DirectoryPath
@@ -378,7 +378,7 @@ Public Class Form1
                 GoTo Label_Err
             End If
             Me.Update()
-            If CreateISO() = True Then
+            If CREATEISO() = True Then
                 Me.Update()
             Else
                 strErrText = CLanguage.GetString("ID_Burn_Err5")
@@ -440,8 +440,7 @@ Label_Err:
                     ' If the reminder startup entry cannot be queried or disabled, the process
                     ' ends at once without closing the form.
                     If fEnabled Then
-                        Dim strDisableName As String = "AIRecoveryRemind"
-                        DisableLogonStartup(strDisableName)
+                        DisableLogonStartup(strLogonStartupProject)
                     End If
                 Catch ex As Exception
                     End
@@ -459,10 +458,10 @@ Label_End:
         Try
             ' CInt rounds to nearest with ties to even, so 1,500 ms shows as 00:00:02. Example:
             ' 3725 s gives 01:02:05, because \ binds tighter than Mod.
-            iTickCount = CInt(((Environment.TickCount - g_iStartTickCount) / 1000))
+            iTickCount = CInt((Environment.TickCount - g_iStartTickCount) / 1000)
             strHour = Format(iTickCount \ (60 * 60), "00")
             strMinute = Format(iTickCount \ 60 Mod 60, "00")
-            strSecond = Format(iTickCount Mod (60), "00")
+            strSecond = Format(iTickCount Mod 60, "00")
             Label7.Text = strHour & ":" & strMinute & ":" & strSecond
             Label7.Update()
         Catch ex As Exception
@@ -482,8 +481,7 @@ Label_End:
             ' the folder is created first, because HiddenMount mounts into it.
             If Not Directory.Exists(g_strMountHiddenPath) Then
                 System.IO.Directory.CreateDirectory(g_strMountHiddenPath)
-                Dim oMountRet = HidMnt.HiddenMount(g_iBackupDiskIndex, g_iBackupPttnIndex, g_strMountHiddenPath)
-                If Not oMountRet Then
+                If Not HidMnt.HiddenMount(g_iBackupDiskIndex, g_iBackupPttnIndex, g_strMountHiddenPath) Then
                     GoTo Label_Err
                 End If
                 ' The 3 s pause gives the new mount time to appear before its files are checked.
@@ -551,7 +549,7 @@ Label_Err:
                 End If
                 ' Of the root files only BOOTMGR and IMAGEX.EXE are taken, compared
                 ' case-insensitively. mount_boot runs imagex.exe from the tmp folder.
-                If Strings.UCase(fi.Name).ToString = "BOOTMGR" Or Strings.UCase(fi.Name).ToString = "IMAGEX.EXE" Then
+                If Strings.UCase(fi.Name) = "BOOTMGR" Or Strings.UCase(fi.Name) = "IMAGEX.EXE" Then
                     Try
                         fi.CopyTo(System.IO.Path.Combine(targetDir.ToString, fi.Name), True)
                     Catch ex As Exception
@@ -602,7 +600,7 @@ Label_Err:
                 End If
                 ' The recovery images stay out of the boot copy: WINRE.WIM, BRIVERIA.WIM, and any
                 ' name containing SWM anywhere, case-insensitively.
-                If Strings.UCase(fi.Name).ToString = "WINRE.WIM" Or Strings.UCase(fi.Name).ToString = "BRIVERIA.WIM" Or InStr(Strings.UCase(fi.Name), "SWM") > 0 Then
+                If Strings.UCase(fi.Name) = "WINRE.WIM" Or Strings.UCase(fi.Name) = "BRIVERIA.WIM" Or InStr(Strings.UCase(fi.Name), "SWM") > 0 Then
                     'do nothing
                 Else
                     Try
@@ -765,7 +763,7 @@ Label_Err:
                 System.IO.Directory.CreateDirectory(g_strRootPath + "\boot")
             End If
             Try
-                Dim ret = Shell(Chr(34) + g_strMountHiddenPath_tmp + "\imagex.exe" + Chr(34) + " /mountrw " + Chr(34) + g_strBootImage + Chr(34) + " 1 " + Chr(34) + g_strRootPath + "\boot" + Chr(34), AppWinStyle.Hide, True)
+                Shell(Chr(34) + g_strMountHiddenPath_tmp + "\imagex.exe" + Chr(34) + " /mountrw " + Chr(34) + g_strBootImage + Chr(34) + " 1 " + Chr(34) + g_strRootPath + "\boot" + Chr(34), AppWinStyle.Hide, True)
             Catch ex As Exception
                 Return False
             End Try
@@ -782,7 +780,7 @@ Label_Err:
             Return False
         Else
             Try
-                Dim ret = Shell(Chr(34) + g_strMountHiddenPath_tmp + "\imagex.exe" + Chr(34) + " /unmount /commit " + Chr(34) + g_strRootPath + "\boot" + Chr(34), AppWinStyle.Hide, True)
+                Shell(Chr(34) + g_strMountHiddenPath_tmp + "\imagex.exe" + Chr(34) + " /unmount /commit " + Chr(34) + g_strRootPath + "\boot" + Chr(34), AppWinStyle.Hide, True)
             Catch ex As Exception
                 Return False
             Finally
@@ -832,7 +830,7 @@ Label_Err:
         Dim strMsgText As String = CLanguage.GetString("ID_Burn_ProMsg4")
         If g_pBackupPercent.ToInt32 < 99 Then
             Dim strPercent As String = (g_pBackupPercent.ToInt32 + 1).ToString
-            ProgressBar1.Value = 20 + CInt(strPercent) \ 3L
+            ProgressBar1.Value = 20 + CInt(strPercent) \ 3
             WriteMsg(strMsgText + "  " + strPercent + "%")
         ElseIf g_pBackupPercent.ToInt32 = 99 Then
             Dim strPercent As String = (g_pBackupPercent.ToInt32 + 1).ToString
@@ -1028,7 +1026,7 @@ Label_Err:
         Dim strHour As String, strMinute As String, strSecond As String
         strHour = Format(g_OSCDTime \ (60 * 60), "00")
         strMinute = Format(g_OSCDTime \ 60 Mod 60, "00")
-        strSecond = Format(g_OSCDTime Mod (60), "00")
+        strSecond = Format(g_OSCDTime Mod 60, "00")
         WriteMsg(CLanguage.GetString("ID_Burn_ProMsg5") + "  " + strHour & ":" & strMinute & ":" & strSecond)
         If (g_OSCDTime Mod 30 = 0) And (ProgressBar1.Value < 70) Then
             ProgressBar1.Increment(1)
@@ -1076,10 +1074,10 @@ Label_Err:
                         g_iISOIndex = g_iISOIndex + 1
                     Else
                         If Not g_bBurnSuccess Then
-                            Dim msgID As String = "ID_Burn_Err12_" + Format(g_iISOIndex, "")
+                            Dim msgID As String = "ID_Burn_Err12_" + g_iISOIndex.ToString
                             MessageBox.Show(g_WindowHandle, CLanguage.GetString(msgID), "AI RECOVERY")
                         ElseIf Not g_bCheckSuccess Then
-                            Dim msgID As String = "ID_Burn_Err13_" + Format(g_iISOIndex, "")
+                            Dim msgID As String = "ID_Burn_Err13_" + g_iISOIndex.ToString
                             MessageBox.Show(g_WindowHandle, CLanguage.GetString(msgID), "AI RECOVERY")
                         End If
                     End If
@@ -1105,7 +1103,7 @@ Label_End:
             Case 1
                 Return burn_iso()
             Case Else
-                Dim strMsgText As String = "ID_Burn_ProMsg10_" + Format(g_iISOIndex, "")
+                Dim strMsgText As String = "ID_Burn_ProMsg10_" + g_iISOIndex.ToString
                 WriteMsg(CLanguage.GetString(strMsgText) + ".")
                 Me.Update()
                 Try
@@ -1173,7 +1171,7 @@ Label_Err:
         ' error message.
         g_bCheckSuccess = True
         g_bBurnSuccess = True
-        Dim strMsgText As String = "ID_Burn_ProMsg13_" + Format(g_iISOIndex, "")
+        Dim strMsgText As String = "ID_Burn_ProMsg13_" + g_iISOIndex.ToString
         WriteMsg(CLanguage.GetString(strMsgText) + ".")
         Me.Update()
         If g_fPowerInstall Then
@@ -1221,7 +1219,6 @@ Label_Err:
             If CheckBurnResult() = False Then
                 g_bCheckSuccess = False
                 WriteMsg(CLanguage.GetString("ID_Burn_Err10"))
-                Me.Update()
                 Me.Update()
                 Return False
             End If
@@ -1363,19 +1360,18 @@ Label_Err:
                         ' A single disc spreads its percentage over the last 30 points. For
                         ' example, 60% gives 70 + 20 = 90. A value that would pass 100 is not
                         ' applied.
-                        If (70 + Int(CDec(m.LParam.ToString)) \ 3) <= 100 Then
-                            ProgressBar1.Value = 70 + Int(CDec(m.LParam.ToString)) \ 3
+                        If (70 + iPct \ 3) <= 100 Then
+                            ProgressBar1.Value = 70 + iPct \ 3
                         End If
                     ElseIf g_iISOFileCount = 0 Then
                         'do nothing
                     Else
-                        Dim avg As Integer = 0
-                        avg = (30 \ g_iISOFileCount)
+                        Dim avg As Integer = 30 \ g_iISOFileCount
                         ' Example with 3 discs: avg is 10 and the divisor CLng(100 * 3 / 30) is
                         ' 10, so disc 2 at 50% gives 70 + 10 + 5 = 85. With 2 discs avg is 15 and
                         ' the divisor rounds 6.67 to 7, so disc 2 at 100% gives 70 + 15 + 14 = 99.
                         ' Anything above 100 is held at 100.
-                        Dim value As Integer = 70 + (avg * (g_iISOIndex - 1)) + Int(CDec(m.LParam.ToString)) \ CLng(100 * g_iISOFileCount / 30)
+                        Dim value As Integer = 70 + (avg * (g_iISOIndex - 1)) + iPct \ CLng(100 * g_iISOFileCount / 30)
                         If value > 100 Then
                             ProgressBar1.Value = 100
                         Else
