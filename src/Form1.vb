@@ -12,8 +12,8 @@ Public Class Form1
         Dim cbData As Integer
         <MarshalAs(UnmanagedType.LPWStr)> Public LpData As String
     End Structure
-    Declare Ansi Function DisableLogonStartup Lib "C:\windows\system32\LogonStart.dll" (ByVal wstrProjectName As String) As Integer
-    Declare Ansi Function IsLogonStartupEnabled Lib "C:\windows\system32\LogonStart.dll" (ByVal wstrProjectName As String) As Boolean
+    Declare Ansi Function DisableLogonStartup Lib "C:\windows\system32\LogonStart.dll" (ByVal strProjectName As String) As Integer
+    Declare Ansi Function IsLogonStartupEnabled Lib "C:\windows\system32\LogonStart.dll" (ByVal strProjectName As String) As Boolean
     Declare Ansi Function GetUserDefaultUILanguage Lib "kernel32.dll" () As UShort
     Declare Ansi Function SetThreadExecutionState Lib "Kernel32.dll" (ByVal esFlag As UInteger) As UInteger
     Private Shared g_strRootPath As String = ""
@@ -530,10 +530,8 @@ Label_Err:
         If g_bExitThreadFlag = True Then
             Return False
         End If
-        Dim SourcePath As String = g_strMountHiddenPath
-        Dim sourceDir As New DirectoryInfo(SourcePath)
-        Dim TargetPath As String = g_strMountHiddenPath_tmp
-        Dim targetDir As New DirectoryInfo(TargetPath)
+        Dim sourceDir As New DirectoryInfo(g_strMountHiddenPath)
+        Dim targetDir As New DirectoryInfo(g_strMountHiddenPath_tmp)
         Try
             If Not Directory.Exists(targetDir.FullName) Then
                 Directory.CreateDirectory(targetDir.FullName)
@@ -738,10 +736,8 @@ Label_Err:
             If bRet Then
                 ' The boot image must be patched before this move, because g_strBootImage points
                 ' into tmp\sources, which MoveAll relocates into CD1.
-                Dim SourcePath As String = g_strMountHiddenPath_tmp
-                Dim sourceDir As New DirectoryInfo(SourcePath)
-                Dim TargetPath As String = g_strMountHiddenPath_tmp + "\CD1"
-                Dim targetDir As New DirectoryInfo(TargetPath)
+                Dim sourceDir As New DirectoryInfo(g_strMountHiddenPath_tmp)
+                Dim targetDir As New DirectoryInfo(g_strMountHiddenPath_tmp + "\CD1")
                 ' MoveAll is outside any Try here, so an exception from it reaches
                 ' StartThreadProc's handler.
                 If MoveAll(sourceDir, targetDir) = False Then
