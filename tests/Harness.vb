@@ -95,7 +95,8 @@ Public Class Harness
     End Sub
 
     Private Shared Function OpenBoxes() As Form()
-        ' The program's threads open and close forms meanwhile; a changed list is read again.
+        ' The program's threads open and close forms meanwhile: a list changed during the read gives
+        ' no boxes, and the caller's next poll reads it again.
         Try
             Return Application.OpenForms.Cast(Of Form).ToArray().Where(Function(f) f.GetType().Name = "MessageBoxForm" AndAlso f.Visible).ToArray()
         Catch ex As InvalidOperationException
